@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" CodeFile="createyubikeysecretkey.aspx.vb" debug="true" Inherits="logins_createyubikeysecretkey" enableSessionState="True" enableEventValidation="true" ValidateRequest="true" ViewStateEncryptionMode="Always" %>
+<%@ Page Language="VB" AutoEventWireup="false" CodeBehind="createyubikeysecretkey.aspx.vb" debug="true" Inherits="logins_createyubikeysecretkey" enableSessionState="True" enableEventValidation="true" ValidateRequest="true" ViewStateEncryptionMode="Always" %>
 <%@ Register assembly="Telerik.Web.UI" namespace="Telerik.Web.UI" tagprefix="telerik" %>
 
 <html xmlns="http://www.w3.org/1999/xhtml">

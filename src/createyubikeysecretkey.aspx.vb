@@ -484,7 +484,6 @@ Partial Class logins_createyubikeysecretkey
         If UserSubmittedPassword = GeneratedPassword Then
           Authenticated = True
           PasswordMatched = True
-          UpdateUsersYubikeyHOTPCounter(Session("UserID"), i.ToString) ' Need to update the last successful HOTP counter, just in case the user is using a HOTP key as part of their Windows/Domain Account. We dont want to compromise that account!
           Exit For ' Exit the For Loop
         End If
       End If
@@ -497,6 +496,7 @@ Partial Class logins_createyubikeysecretkey
       Dim ActualSecret As String = ""
       ActualSecret = GetActualYubiKeySecret()
       UpdateUsersYubiKeyOTPSettings(Session("UserID"), YubiType.SelectedValue, YubiTOTPTimeStep.Text, YubiHOTPUserCounter.Text, YubiHOTPOTPDigits.Text, ActualSecret)
+      UpdateUsersYubikeyHOTPCounter(Session("UserID"), i.ToString) ' Need to update the last successful HOTP counter, just in case the user is using a HOTP key as part of their Windows/Domain Account. We dont want to compromise that account!
       QueryADAuthenticationDetails(Session("UserID"), True, True)
       QuerySystemSettings()
       UpdateLastLoginDate(Session("UserID"))

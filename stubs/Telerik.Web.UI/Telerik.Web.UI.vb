@@ -1,0 +1,211 @@
+' Stand-in for the Telerik UI for ASP.NET AJAX suite, which no registry serves: only the controls and members that the YubiKey page and its markup use.
+Imports QRCoder
+
+Public Class RadScriptManager
+  Inherits ScriptManager
+End Class
+
+<ParseChildren(True), PersistChildren(False)>
+Public Class RadAjaxManager
+  Inherits Control
+
+  Public Property AsyncPostBackTimeout As Integer
+
+  <PersistenceMode(PersistenceMode.InnerProperty)>
+  Public ReadOnly Property AjaxSettings As New List(Of AjaxSetting)
+
+  Public Sub Alert(Text As String)
+    ScriptManager.RegisterStartupScript(Page, GetType(RadAjaxManager), "Alert", "alert(" & HttpUtility.JavaScriptStringEncode(Text, True) & ");", True)
+  End Sub
+End Class
+
+<ParseChildren(True)>
+Public Class AjaxSetting
+  Public Property AjaxControlID As String
+
+  <PersistenceMode(PersistenceMode.InnerProperty)>
+  Public ReadOnly Property UpdatedControls As New List(Of AjaxUpdatedControl)
+End Class
+
+Public Class AjaxUpdatedControl
+  Public Property ControlID As String
+  Public Property UpdatePanelRenderMode As UpdatePanelRenderMode
+End Class
+
+Public Class RadAjaxPanel
+  Inherits Panel
+End Class
+
+Public Class RadButton
+  Inherits Button
+End Class
+
+Public Class RadComboBoxItem
+  Public Property Text As String
+  Public Property Value As String
+End Class
+
+Public Class RadComboBoxSelectedIndexChangedEventArgs
+  Inherits EventArgs
+End Class
+
+<ParseChildren(True), PersistChildren(False)>
+Public Class RadComboBox
+  Inherits WebControl
+  Implements IPostBackDataHandler
+
+  Public Event SelectedIndexChanged(sender As Object, e As RadComboBoxSelectedIndexChangedEventArgs)
+
+  Public Property Skin As String
+  Public Property DropDownWidth As Unit
+  Public Property CausesValidation As Boolean
+  Public Property AutoPostBack As Boolean
+
+  <PersistenceMode(PersistenceMode.InnerProperty)>
+  Public ReadOnly Property Items As New List(Of RadComboBoxItem)
+
+  Public Property SelectedValue As String
+    Get
+      If ViewState("SelectedValue") IsNot Nothing Then Return ViewState("SelectedValue")
+      Return If(Items.Count > 0, Items(0).Value, "")
+    End Get
+    Set(value As String)
+      ViewState("SelectedValue") = value
+    End Set
+  End Property
+
+  Protected Overrides ReadOnly Property TagKey As HtmlTextWriterTag
+    Get
+      Return HtmlTextWriterTag.Select
+    End Get
+  End Property
+
+  Protected Overrides Sub AddAttributesToRender(writer As HtmlTextWriter)
+    writer.AddAttribute(HtmlTextWriterAttribute.Name, UniqueID)
+    If AutoPostBack Then writer.AddAttribute(HtmlTextWriterAttribute.Onchange, Page.ClientScript.GetPostBackEventReference(Me, ""))
+    MyBase.AddAttributesToRender(writer)
+  End Sub
+
+  Protected Overrides Sub RenderContents(writer As HtmlTextWriter)
+    For Each Item As RadComboBoxItem In Items
+      writer.AddAttribute(HtmlTextWriterAttribute.Value, Item.Value)
+      If Item.Value = SelectedValue Then writer.AddAttribute(HtmlTextWriterAttribute.Selected, "selected")
+      writer.RenderBeginTag(HtmlTextWriterTag.Option)
+      writer.WriteEncodedText(Item.Text)
+      writer.RenderEndTag()
+    Next
+  End Sub
+
+  Public Function LoadPostData(postDataKey As String, postCollection As NameValueCollection) As Boolean Implements IPostBackDataHandler.LoadPostData
+    If postCollection(postDataKey) = SelectedValue Then Return False
+    SelectedValue = postCollection(postDataKey)
+    Return True
+  End Function
+
+  Public Sub RaisePostDataChangedEvent() Implements IPostBackDataHandler.RaisePostDataChangedEvent
+    RaiseEvent SelectedIndexChanged(Me, New RadComboBoxSelectedIndexChangedEventArgs)
+  End Sub
+End Class
+
+Public Enum BarcodeOutputType
+  SVG_VML
+End Enum
+
+Namespace Barcode.Modes
+  Public Enum ErrorCorrectionLevel
+    L
+    M
+    Q
+    H
+  End Enum
+
+  Public Enum CodeMode
+    Numeric
+    Alphanumeric
+    [Byte]
+  End Enum
+End Namespace
+
+Public Class QRCodeSettings
+  Private ReadOnly State As StateBag
+
+  Friend Sub New(State As StateBag)
+    Me.State = State
+  End Sub
+
+  Public Property ErrorCorrectionLevel As Barcode.Modes.ErrorCorrectionLevel
+    Get
+      Return If(State("ErrorCorrectionLevel"), Barcode.Modes.ErrorCorrectionLevel.M)
+    End Get
+    Set(value As Barcode.Modes.ErrorCorrectionLevel)
+      State("ErrorCorrectionLevel") = value
+    End Set
+  End Property
+
+  Public Property Mode As Barcode.Modes.CodeMode
+    Get
+      Return If(State("Mode"), Barcode.Modes.CodeMode.Byte)
+    End Get
+    Set(value As Barcode.Modes.CodeMode)
+      State("Mode") = value
+    End Set
+  End Property
+
+  Public Property Version As Integer
+    Get
+      Return If(State("Version"), -1) ' -1: the smallest version that holds the text
+    End Get
+    Set(value As Integer)
+      State("Version") = value
+    End Set
+  End Property
+
+  Public Property DotSize As Integer
+    Get
+      Return If(State("DotSize"), 4)
+    End Get
+    Set(value As Integer)
+      State("DotSize") = value
+    End Set
+  End Property
+End Class
+
+<ParseChildren(True), PersistChildren(False)>
+Public Class RadBarcode
+  Inherits WebControl
+
+  Public Property Type As String
+
+  Public Property Text As String
+    Get
+      Return ViewState("Text")
+    End Get
+    Set(value As String)
+      ViewState("Text") = value
+    End Set
+  End Property
+
+  Public Property OutputType As BarcodeOutputType
+    Get
+      Return If(ViewState("OutputType"), BarcodeOutputType.SVG_VML)
+    End Get
+    Set(value As BarcodeOutputType)
+      ViewState("OutputType") = value
+    End Set
+  End Property
+
+  <PersistenceMode(PersistenceMode.InnerProperty), DesignerSerializationVisibility(DesignerSerializationVisibility.Content)>
+  Public ReadOnly Property QRCodeSettings As QRCodeSettings
+    Get
+      Return New QRCodeSettings(ViewState)
+    End Get
+  End Property
+
+  Protected Overrides Sub RenderContents(writer As HtmlTextWriter)
+    If String.IsNullOrEmpty(Text) Then Return
+    Dim Level As QRCodeGenerator.ECCLevel = [Enum].Parse(GetType(QRCodeGenerator.ECCLevel), QRCodeSettings.ErrorCorrectionLevel.ToString)
+    Using Generator As New QRCodeGenerator, Data As QRCodeData = Generator.CreateQrCode(Text, Level, False, False, QRCodeGenerator.EciMode.Default, QRCodeSettings.Version), Code As New SvgQRCode(Data)
+      writer.Write(Code.GetGraphic(QRCodeSettings.DotSize))
+    End Using
+  End Sub
+End Class
