@@ -18,6 +18,7 @@ if [ ! -f src/App_JScript/jquery-3.4.1.min.js ]; then
   cp run/node_modules/jquery/dist/jquery.min.js src/App_JScript/jquery-3.4.1.min.js
 fi
 dotnet build src/App.vbproj
+dotnet build stubs/YubicoValidation
 cp stubs/default.aspx src/default.aspx
 if $fresh; then rm -f src/App_Data/security.db; fi
 if [ ! -f src/App_Data/security.db ]; then sqlite3 src/App_Data/security.db < src/schema.sql; fi
@@ -26,6 +27,8 @@ pids=()
 stop() { kill "${pids[@]}" 2>/dev/null || true; wait 2>/dev/null || true; }
 trap stop EXIT
 PATH="$here/stubs:$PATH" fastcgi-mono-server4 /applications=/:"$here/src" /socket=tcp:127.0.0.1:9000 > run/fastcgi.log 2>&1 &
+pids+=($!)
+mono stubs/YubicoValidation/bin/Debug/net48/YubicoValidation.exe http://127.0.0.1:8081/ $(sqlite3 -separator ' ' src/App_Data/security.db "SELECT YubicoClientID, YubicoSecretKey FROM SystemSettings") &
 pids+=($!)
 nginx -p "$here" -c nginx.conf -g 'daemon off;' &
 pids+=($!)
