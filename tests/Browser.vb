@@ -25,6 +25,28 @@ Public Class Browser
     Read(Client.PostAsync(New Uri(Url, Action), New FormUrlEncodedContent(Form)).Result)
   End Sub
 
+  ' Posts as the page's script does for an async postback of Target; carries on the hidden fields that come back and returns the updated panels' contents
+  Public Function AsyncPost(Target As String) As Dictionary(Of String, String)
+    Dim Form As Dictionary(Of String, String) = Fields()
+    Form("RadScriptManager1") = "RadScriptManager1|" & Target
+    Form("__EVENTTARGET") = Target
+    Form("__ASYNCPOST") = "true"
+    Dim Request As New HttpRequestMessage(HttpMethod.Post, Url) With {.Content = New FormUrlEncodedContent(Form)}
+    Request.Headers.Add("X-MicrosoftAjax", "Delta=true")
+    Dim Delta As String = Client.SendAsync(Request).Result.Content.ReadAsStringAsync().Result
+
+    Dim Panels As New Dictionary(Of String, String)
+    Dim Position As Integer = 0
+    Do While Position < Delta.Length ' length|type|id|content|
+      Dim Parts() As String = Delta.Substring(Position).Split({"|"c}, 4)
+      Dim Content As String = Parts(3).Substring(0, CInt(Parts(0)))
+      If Parts(1) = "updatePanel" Then Panels(Parts(2)) = Content
+      If Parts(1) = "hiddenField" Then Html = Regex.Replace(Html, "(<input[^>]* id=""" & Parts(2) & """ value="")[^""]*", Function(Found) Found.Groups(1).Value & WebUtility.HtmlEncode(Content))
+      Position += Parts(0).Length + Parts(1).Length + Parts(2).Length + 4 + Content.Length
+    Loop
+    Return Panels
+  End Function
+
   Private Sub Read(Response As HttpResponseMessage)
     StatusCode = Response.StatusCode
     Url = Response.RequestMessage.RequestUri

@@ -115,19 +115,20 @@ Public Class PageTests
   End Sub
 
   <Fact>
-  Public Sub FailedLoginIsAuditedShownInRedAndResetAfterSixTicks()
+  Public Sub FailedLoginIsAuditedShownInRedAndResetAfterSixAsyncTicks()
     Dim Page As Browser = TotpBrowser()
     Dim Audited As Long = Query("SELECT COUNT(*) FROM Auditing WHERE UserID = 'jsmith'")
     Page.Post("__EVENTTARGET", "LoginButton", "YubiKeyPassword", "000000")
     Assert.Equal(Audited + 1, Query("SELECT COUNT(*) FROM Auditing WHERE UserID = 'jsmith' AND Activity = 'YubiKey Authentication' AND IPAddress = '127.0.0.1'"))
     Assert.Contains("color:Red", Page.Element("StatusLabel"))
     Assert.Contains("Timer1", Page.Html)
-    For Tick As Integer = 1 To 5
-      Page.Post("__EVENTTARGET", "Timer1")
-      Assert.Equal("Login failed - YubiKey Password is incorrect.", Page.Text("StatusLabel"))
+    Dim Updated As Dictionary(Of String, String) = Nothing
+    For Tick As Integer = 1 To 6
+      If Tick > 1 Then Assert.Contains(">Login failed - YubiKey Password is incorrect.<", Updated("StatusLabelPanel"))
+      Updated = Page.AsyncPost("Timer1")
+      Assert.Equal({"StatusLabelPanel"}, Updated.Keys)
     Next
-    Page.Post("__EVENTTARGET", "Timer1")
-    Assert.Equal("Status: Awaiting Login", Page.Text("StatusLabel"))
+    Assert.Contains(">Status: Awaiting Login<", Updated("StatusLabelPanel"))
   End Sub
 
   <Fact>

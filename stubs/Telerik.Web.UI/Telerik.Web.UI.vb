@@ -14,6 +14,37 @@ Public Class RadAjaxManager
   <PersistenceMode(PersistenceMode.InnerProperty)>
   Public ReadOnly Property AjaxSettings As New List(Of AjaxSetting)
 
+  Protected Overrides Sub OnInit(e As EventArgs)
+    MyBase.OnInit(e)
+    AddHandler Page.InitComplete, AddressOf AddUpdatePanels
+  End Sub
+
+  ' Puts each updated control into an UpdatePanel that only its settings' AjaxControlIDs post back to
+  Private Sub AddUpdatePanels(sender As Object, e As EventArgs)
+    Dim Panels As New Dictionary(Of String, UpdatePanel)
+    For Each Setting As AjaxSetting In AjaxSettings
+      For Each Updated As AjaxUpdatedControl In Setting.UpdatedControls
+        If Not Panels.ContainsKey(Updated.ControlID) Then
+          Dim Target As Control = Page.FindControl(Updated.ControlID)
+          Dim Panel As New UpdatePanel With {.ID = Updated.ControlID & "Panel", .UpdateMode = UpdatePanelUpdateMode.Conditional, .ChildrenAsTriggers = False, .RenderMode = Updated.UpdatePanelRenderMode}
+          Target.Parent.Controls.AddAt(Target.Parent.Controls.IndexOf(Target), Panel)
+          Panel.ContentTemplateContainer.Controls.Add(Target)
+          Panels(Updated.ControlID) = Panel
+        End If
+        Panels(Updated.ControlID).Triggers.Add(New AsyncPostBackTrigger With {.ControlID = Setting.AjaxControlID})
+      Next
+    Next
+    RegisterPostBackControls(Page)
+  End Sub
+
+  ' Postbacks that the settings don't name stay full postbacks
+  Private Sub RegisterPostBackControls(Parent As Control)
+    For Each Child As Control In Parent.Controls
+      If (TypeOf Child Is IPostBackEventHandler OrElse TypeOf Child Is IPostBackDataHandler) AndAlso Not TypeOf Child Is ScriptManager AndAlso Not AjaxSettings.Any(Function(Setting) Setting.AjaxControlID = Child.ID) Then ScriptManager.GetCurrent(Page).RegisterPostBackControl(Child)
+      RegisterPostBackControls(Child)
+    Next
+  End Sub
+
   Public Sub Alert(Text As String)
     ScriptManager.RegisterStartupScript(Page, GetType(RadAjaxManager), "Alert", "alert(" & HttpUtility.JavaScriptStringEncode(Text, True) & ");", True)
   End Sub
