@@ -157,48 +157,12 @@ Namespace Barcode.Modes
   End Enum
 End Namespace
 
+<Serializable>
 Public Class QRCodeSettings
-  Private ReadOnly State As StateBag
-
-  Friend Sub New(State As StateBag)
-    Me.State = State
-  End Sub
-
   Public Property ErrorCorrectionLevel As Barcode.Modes.ErrorCorrectionLevel
-    Get
-      Return If(State("ErrorCorrectionLevel"), Barcode.Modes.ErrorCorrectionLevel.M)
-    End Get
-    Set(value As Barcode.Modes.ErrorCorrectionLevel)
-      State("ErrorCorrectionLevel") = value
-    End Set
-  End Property
-
   Public Property Mode As Barcode.Modes.CodeMode
-    Get
-      Return If(State("Mode"), Barcode.Modes.CodeMode.Byte)
-    End Get
-    Set(value As Barcode.Modes.CodeMode)
-      State("Mode") = value
-    End Set
-  End Property
-
   Public Property Version As Integer
-    Get
-      Return If(State("Version"), -1) ' -1: the smallest version that holds the text
-    End Get
-    Set(value As Integer)
-      State("Version") = value
-    End Set
-  End Property
-
   Public Property DotSize As Integer
-    Get
-      Return If(State("DotSize"), 4)
-    End Get
-    Set(value As Integer)
-      State("DotSize") = value
-    End Set
-  End Property
 End Class
 
 <ParseChildren(True), PersistChildren(False)>
@@ -217,20 +181,18 @@ Public Class RadBarcode
   End Property
 
   Public Property OutputType As BarcodeOutputType
-    Get
-      Return If(ViewState("OutputType"), BarcodeOutputType.SVG_VML)
-    End Get
-    Set(value As BarcodeOutputType)
-      ViewState("OutputType") = value
-    End Set
-  End Property
 
   <PersistenceMode(PersistenceMode.InnerProperty), DesignerSerializationVisibility(DesignerSerializationVisibility.Content)>
-  Public ReadOnly Property QRCodeSettings As QRCodeSettings
-    Get
-      Return New QRCodeSettings(ViewState)
-    End Get
-  End Property
+  Public ReadOnly Property QRCodeSettings As New QRCodeSettings
+
+  Protected Overrides Function SaveViewState() As Object
+    Return New Pair(MyBase.SaveViewState(), QRCodeSettings)
+  End Function
+
+  Protected Overrides Sub LoadViewState(savedState As Object)
+    MyBase.LoadViewState(savedState.First)
+    _QRCodeSettings = savedState.Second
+  End Sub
 
   Protected Overrides Sub RenderContents(writer As HtmlTextWriter)
     If String.IsNullOrEmpty(Text) Then Return
