@@ -90,7 +90,7 @@ Public Class PageTests
     Dim Secret As String = Page.Value("YubiSecretKey")
     Page.Post("__EVENTTARGET", "LoginButton", "YubiKeyPassword", TotpCode(Secret, 480), "YubiSecretKey", Secret)
     Assert.Equal("Login failed - YubiKey Password is incorrect.", Page.Text("StatusLabel"))
-    Page.Post("__EVENTTARGET", "LoginButton", "YubiKeyPassword", TotpCode(Secret, 360), "YubiSecretKey", Secret)
+    Page.Post("__EVENTTARGET", "LoginButton", "YubiKeyPassword", TotpCode(Secret, 375), "YubiSecretKey", Secret)
     Assert.Equal("/", Page.Url.AbsolutePath)
     Assert.Equal(5L, Query("SELECT YubiTOTPClockDrift FROM Users WHERE UserID = 'jsmith'"))
   End Sub
