@@ -1,5 +1,4 @@
 ' Stand-in for the OathNet OATH library, which no registry serves: the Key and the two generators that the YubiKey page calls, handing on to Otp.NET (SHA-1).
-Imports OtpNet
 
 Public Class Key
   Public ReadOnly Property Binary As Byte()

@@ -1,5 +1,4 @@
 ' Stand-in for the Telerik UI for ASP.NET AJAX suite, which no registry serves: only the controls and members that the YubiKey page and its markup use.
-Imports QRCoder
 
 Public Class RadScriptManager
   Inherits ScriptManager
