@@ -11,7 +11,14 @@ Imports Telerik.Web.UI
 
 Partial Class logins_createyubikeysecretkey
   Inherits System.Web.UI.Page
-  Public Shared Counter As Integer = 0
+  Public Property Counter As Integer
+    Get
+      Return CInt(ViewState("Counter"))
+    End Get
+    Set(value As Integer)
+      ViewState("Counter") = value
+    End Set
+  End Property
 
   Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
     If Page.IsPostBack = False Then
@@ -133,7 +140,7 @@ Partial Class logins_createyubikeysecretkey
 
     YubiKeyOTPBarcode.Text = ProvisioningUri
     YubiKeyOTPBarcode.QRCodeSettings.ErrorCorrectionLevel = Telerik.Web.UI.Barcode.Modes.ErrorCorrectionLevel.M
-    YubiKeyOTPBarcode.QRCodeSettings.Mode = Telerik.Web.UI.Barcode.Modes.CodeMode.Alphanumeric
+    YubiKeyOTPBarcode.QRCodeSettings.Mode = Telerik.Web.UI.Barcode.Modes.CodeMode.Byte
     YubiKeyOTPBarcode.QRCodeSettings.Version = 6
     YubiKeyOTPBarcode.OutputType = BarcodeOutputType.SVG_VML
     YubiKeyOTPBarcode.QRCodeSettings.DotSize = 5
@@ -308,40 +315,40 @@ Partial Class logins_createyubikeysecretkey
 
       APIUrl = YubicoAPIUrl & "?" & params & "&h=" & hParam
 
-      Dim client As New HttpClient
-      Dim response As HttpResponseMessage = client.GetAsync(APIUrl).Result
-      If response.StatusCode = Net.HttpStatusCode.OK Then
+      Using client As New HttpClient
+        Using response As HttpResponseMessage = client.GetAsync(APIUrl).Result
+          If response.StatusCode = Net.HttpStatusCode.OK Then
 
-        Dim ReturnedMessage As String = ""
-        ReturnedMessage = response.Content.ReadAsStringAsync().Result.ToString
+            Dim ReturnedMessage As String = ""
+            ReturnedMessage = response.Content.ReadAsStringAsync().Result.ToString
 
-        Dim ResponseValues As Dictionary(Of String, String) = ParseYubicoResponse(ReturnedMessage)
-        Dim ResponseVerified As Boolean = YubicoResponseVerified(ResponseValues, APIKeyInBytes, Nonce, MyYubiKeyPassword)
-        Dim ResponseStatus As String = ""
-        ResponseValues.TryGetValue("status", ResponseStatus)
+            Dim ResponseValues As Dictionary(Of String, String) = ParseYubicoResponse(ReturnedMessage)
+            Dim ResponseVerified As Boolean = YubicoResponseVerified(ResponseValues, APIKeyInBytes, Nonce, MyYubiKeyPassword)
+            Dim ResponseStatus As String = ""
+            ResponseValues.TryGetValue("status", ResponseStatus)
 
-        Select Case True
-          Case ResponseVerified AndAlso String.Equals(ResponseStatus, "OK", StringComparison.OrdinalIgnoreCase)
-            Authenticated = True
-          Case ReturnedMessage.ToLower.Contains("status=bad_signature")
+            Select Case True
+              Case ResponseVerified AndAlso String.Equals(ResponseStatus, "OK", StringComparison.OrdinalIgnoreCase)
+                Authenticated = True
+              Case ReturnedMessage.ToLower.Contains("status=bad_signature")
+                Authenticated = False
+                YubiStatus = ("Login failed - Error = The HMAC signature verification failed.")
+                Dim IPAddress As String = GetIPAddress()
+                AddDebugInfoData("General Error", "Failed YubiKey Authentication attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = " & YubiStatus, "Error")
+              Case Else
+                Authenticated = False
+                YubiStatus = ("Login failed - Error = " & ReturnedMessage)
+                Dim IPAddress As String = GetIPAddress()
+                AddDebugInfoData("General Error", "Failed YubiKey Authentication attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = " & YubiStatus, "Error")
+
+            End Select
+
+          Else
             Authenticated = False
-            YubiStatus = ("Login failed - Error = The HMAC signature verification failed.")
-            Dim IPAddress As String = GetIPAddress()
-            AddDebugInfoData("General Error", "Failed YubiKey Authentication attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = " & YubiStatus, "Error")
-          Case Else
-            Authenticated = False
-            YubiStatus = ("Login failed - Error = " & ReturnedMessage)
-            Dim IPAddress As String = GetIPAddress()
-            AddDebugInfoData("General Error", "Failed YubiKey Authentication attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = " & YubiStatus, "Error")
-
-        End Select
-
-        response.Dispose()
-        client.Dispose()
-      Else
-        Authenticated = False
-        YubiStatus = ("YubiKey Password is incorrect.")
-      End If
+            YubiStatus = ("YubiKey Password is incorrect.")
+          End If
+        End Using
+      End Using
     End If
 
     If Authenticated Then
@@ -496,7 +503,7 @@ Partial Class logins_createyubikeysecretkey
       Dim ActualSecret As String = ""
       ActualSecret = GetActualYubiKeySecret()
       UpdateUsersYubiKeyOTPSettings(Session("UserID"), YubiType.SelectedValue, YubiTOTPTimeStep.Text, YubiHOTPUserCounter.Text, YubiHOTPOTPDigits.Text, ActualSecret)
-      UpdateUsersYubikeyHOTPCounter(Session("UserID"), i.ToString) ' Need to update the last successful HOTP counter, just in case the user is using a HOTP key as part of their Windows/Domain Account. We dont want to compromise that account!
+      UpdateUsersYubikeyHOTPCounter(Session("UserID"), (i + 1).ToString) ' Need to update the HOTP counter past the last successful one, just in case the user is using a HOTP key as part of their Windows/Domain Account. We dont want to compromise that account!
       QueryADAuthenticationDetails(Session("UserID"), True, True)
       QuerySystemSettings()
       UpdateLastLoginDate(Session("UserID"))

@@ -96,14 +96,18 @@ Public Class PageTests
   End Sub
 
   <Fact>
-  Public Sub HotpLoginWithHexSecretStoresBase32AndMatchedCounter()
+  Public Sub HotpLoginWithHexSecretStoresBase32AndTheCounterPastTheMatchedCode()
     Dim Page As New Browser("corp\mjones", "?item=5")
     Page.Post("__EVENTTARGET", "YubiType", "YubiType", "2")
     Page.Post("__EVENTTARGET", "LoginButton", "YubiSecretKey", HotpHexSecret, "YubiKeyPassword", HotpCode(3))
     Assert.Equal("/default.aspx?item=5", Page.Url.PathAndQuery)
     Assert.Contains("Signed in as Mary Jones", Page.Text("SignInPanel"))
     Assert.Equal(HotpBase32Secret, Query("SELECT YubiSecretKey FROM Users WHERE UserID = 'corp\mjones'"))
-    Assert.Equal(3L, Query("SELECT YubiHOTPUserCounter FROM Users WHERE UserID = 'corp\mjones'"))
+    Assert.Equal(4L, Query("SELECT YubiHOTPUserCounter FROM Users WHERE UserID = 'corp\mjones'"))
+
+    Dim Again As New Browser("corp\mjones")
+    Again.Post("__EVENTTARGET", "LoginButton", "YubiSecretKey", HotpBase32Secret, "YubiKeyPassword", HotpCode(3))
+    Assert.Equal("Login failed - YubiKey Password is incorrect.", Again.Text("StatusLabel"))
   End Sub
 
   <Fact>

@@ -195,6 +195,8 @@ Public Class RadBarcode
 
   Protected Overrides Sub RenderContents(writer As HtmlTextWriter)
     If String.IsNullOrEmpty(Text) Then Return
+    Dim Allowed As String = {"0123456789", "0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZ $%*+-./:", Nothing}(QRCodeSettings.Mode)
+    If Allowed IsNot Nothing AndAlso Text.Any(Function(Character) Not Allowed.Contains(Character)) Then Throw New ArgumentException("QR code mode " & QRCodeSettings.Mode.ToString & " cannot encode the text.")
     Dim Level As QRCodeGenerator.ECCLevel = [Enum].Parse(GetType(QRCodeGenerator.ECCLevel), QRCodeSettings.ErrorCorrectionLevel.ToString)
     Using Generator As New QRCodeGenerator, Data As QRCodeData = Generator.CreateQrCode(Text, Level, False, False, QRCodeGenerator.EciMode.Default, QRCodeSettings.Version), Code As New SvgQRCode(Data)
       writer.Write(Code.GetGraphic(QRCodeSettings.DotSize))
