@@ -100,15 +100,15 @@ Partial Class logins_createyubikeysecretkey
       End If
 
       If Proceed Then
-        If YubiType.SelectedValue.ToString = "0" Then ' Validating a possible Cloud Yubikey
+        If YubiType.SelectedValue = "0" Then ' Validating a possible Cloud Yubikey
           YubicoOTPAuthentication(Session("YubicoClientID"), Session("YubicoSecretKey"), Session("YubicoAPIUrl"), YubiKeyPassword.Text)
         End If
 
-        If YubiType.SelectedValue.ToString = "1" Then ' Validating a TOTP based key
+        If YubiType.SelectedValue = "1" Then ' Validating a TOTP based key
           TOTPAuthentication()
         End If
 
-        If YubiType.SelectedValue.ToString = "2" Then ' Validating a HOTP based key
+        If YubiType.SelectedValue = "2" Then ' Validating a HOTP based key
           Dim Secret As String = ""
           If IsHex(YubiSecretKey.Text.Replace(" ", "")) Then
             Secret = HexStringToBase32String(YubiSecretKey.Text.Replace(" ", ""))
@@ -121,7 +121,7 @@ Partial Class logins_createyubikeysecretkey
         End If
 
         Dim myScript As String = "RepositionDiv();"
-        ScriptManager.RegisterStartupScript(Me, Me.GetType(), "MyJavaScript", myScript.ToString, True)
+        ScriptManager.RegisterStartupScript(Me, Me.GetType(), "MyJavaScript", myScript, True)
       End If
     End If
   End Sub
@@ -149,7 +149,7 @@ Partial Class logins_createyubikeysecretkey
     QRCodeDiv.Visible = True
 
     Dim myScript As String = "RepositionDiv();"
-    ScriptManager.RegisterStartupScript(Me, Me.GetType(), "MyJavaScript", myScript.ToString, True)
+    ScriptManager.RegisterStartupScript(Me, Me.GetType(), "MyJavaScript", myScript, True)
   End Sub
 
   Private Sub YubiType_SelectedIndexChanged(sender As Object, e As RadComboBoxSelectedIndexChangedEventArgs) Handles YubiType.SelectedIndexChanged
@@ -320,7 +320,7 @@ Partial Class logins_createyubikeysecretkey
           If response.StatusCode = Net.HttpStatusCode.OK Then
 
             Dim ReturnedMessage As String = ""
-            ReturnedMessage = response.Content.ReadAsStringAsync().Result.ToString
+            ReturnedMessage = response.Content.ReadAsStringAsync().Result
 
             Dim ResponseValues As Dictionary(Of String, String) = ParseYubicoResponse(ReturnedMessage)
             Dim ResponseVerified As Boolean = YubicoResponseVerified(ResponseValues, APIKeyInBytes, Nonce, MyYubiKeyPassword)
