@@ -435,20 +435,14 @@ Partial Class logins_createyubikeysecretkey
     Dim UserSubmittedPassword As String = YubiKeyPassword.Text
 
     Dim Authenticated As Boolean = False
-    Dim Returnvalue As Boolean = False
-
-    Dim TimestampRemainingSeconds As Integer = 0
-    Dim RemainingSeconds As Integer = 0
 
     Dim TimeStepSpan As TimeSpan
-    Dim GeneratedPassword As String = ""
 
     Dim Key As New OathNet.Key(YubiKeySecret)
     Dim DigitCount As Integer = 6
     Dim Generator As New OathNet.TimeBasedOtpGenerator(Key, DigitCount)
 
     Dim SecondsGrace As Integer = 60
-    Dim TimestampSecondsGrace As Long = TimeStep - SecondsGrace - ClockDrift
 
     Dim CurrentDateTime As DateTime = GetCurrentDateTime().ToUniversalTime().AddSeconds(ClockDrift)
     TimeStepSpan = TimeSpan.FromSeconds(TimeStep)
@@ -470,8 +464,6 @@ Partial Class logins_createyubikeysecretkey
     Dim UserSubmittedPassword As String = YubiKeyPassword.Text
 
     Dim PasswordMatched As Boolean = False
-    Dim TimestampRemainingSeconds As Integer = 0
-    Dim RemainingSeconds As Integer = 0
 
     Dim GeneratedPassword As String = ""
 
