@@ -1,6 +1,6 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-' The YubiKey page's jobs, through the site as a browser posts it
+' The YubiKey page, through the site as a browser posts it
 Public Class PageTests
   Const HotpHexSecret As String = "3132333435363738393031323334353637383930"
   Const HotpBase32Secret As String = "GEZDGNBVGY3TQOJQGEZDGNBVGY3TQOJQ"
